@@ -507,7 +507,7 @@ Public Module FCDrawings
         ' FontItalic, FontBold and PenColor, so set those before calling. FontStyle.Regular is 0,
         ' so italic and bold can each be set alone or together. This Font constructor measures
         ' size in points, so FontSize 12 draws at 16 pixels on a 96 DPI image.
-        GraphicsToPaint.DrawString(Text, New Font(Microsoft.SmallBasic.Library.GraphicsWindow.FontName.ToString, Val(Microsoft.SmallBasic.Library.GraphicsWindow.FontSize), If(Microsoft.SmallBasic.Library.GraphicsWindow.FontItalic, FontStyle.Italic, FontStyle.Regular) Or If(Microsoft.SmallBasic.Library.GraphicsWindow.FontBold, FontStyle.Bold, FontStyle.Regular)), New SolidBrush(GetColor2(Microsoft.SmallBasic.Library.GraphicsWindow.PenColor)), New Point(Left, Top))
+        GraphicsToPaint.DrawString(Text, New Font(Microsoft.SmallBasic.Library.GraphicsWindow.FontName.ToString, CSng(Val(Microsoft.SmallBasic.Library.GraphicsWindow.FontSize)), If(Microsoft.SmallBasic.Library.GraphicsWindow.FontItalic, FontStyle.Italic, FontStyle.Regular) Or If(Microsoft.SmallBasic.Library.GraphicsWindow.FontBold, FontStyle.Bold, FontStyle.Regular)), New SolidBrush(GetColor2(Microsoft.SmallBasic.Library.GraphicsWindow.PenColor)), New Point(Left, Top))
 
     End Sub
 

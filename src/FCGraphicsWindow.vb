@@ -24,11 +24,11 @@ Public Module FCDialogs
 
     Public Function AskForFile() As Primitive
         SyncLock DialogsLocking
-            Dim dialogsthread As New Threading.ThreadStart(Sub() FCDialogs.AskForFileInternal("All Files (*.*) |*.*"))
-            Dim t1 As New Threading.Thread(dialogsthread)
+            Dim dialogsthread As New System.Threading.ThreadStart(Sub() FCDialogs.AskForFileInternal("All Files (*.*) |*.*"))
+            Dim t1 As New System.Threading.Thread(dialogsthread)
             ' WinForms common dialogs need a single-threaded apartment; on an MTA thread
             ' ShowDialog throws a ThreadStateException.
-            t1.SetApartmentState(Threading.ApartmentState.STA)
+            t1.SetApartmentState(System.Threading.ApartmentState.STA)
             t1.Start()
             ' Blocks until the dialog closes, so _Result is written before it is read below.
             t1.Join()
@@ -43,9 +43,9 @@ Public Module FCDialogs
             ' gives "TXT" and the filter "TXT files (*.TXT) |*.TXT".
             Dim fileextstr = FileExtension.ToString().Replace(".", "").Replace("|", "").Replace("*", "").Replace(" ", "").ToUpper()
 
-            Dim dialogsthread As New Threading.ThreadStart(Sub() FCDialogs.AskForFileInternal(fileextstr & " files (*." & fileextstr & ") |*." & fileextstr))
-            Dim t1 As New Threading.Thread(dialogsthread)
-            t1.SetApartmentState(Threading.ApartmentState.STA)
+            Dim dialogsthread As New System.Threading.ThreadStart(Sub() FCDialogs.AskForFileInternal(fileextstr & " files (*." & fileextstr & ") |*." & fileextstr))
+            Dim t1 As New System.Threading.Thread(dialogsthread)
+            t1.SetApartmentState(System.Threading.ApartmentState.STA)
             t1.Start()
             t1.Join()
 
@@ -68,9 +68,9 @@ Public Module FCDialogs
 
     Public Function AskForSaveLocation() As Primitive
         SyncLock DialogsLocking
-            Dim dialogsthread As New Threading.ThreadStart(Sub() FCDialogs.AskForSaveLocationInternal("All Files (*.*) |*.*"))
-            Dim t1 As New Threading.Thread(dialogsthread)
-            t1.SetApartmentState(Threading.ApartmentState.STA)
+            Dim dialogsthread As New System.Threading.ThreadStart(Sub() FCDialogs.AskForSaveLocationInternal("All Files (*.*) |*.*"))
+            Dim t1 As New System.Threading.Thread(dialogsthread)
+            t1.SetApartmentState(System.Threading.ApartmentState.STA)
             t1.Start()
             t1.Join()
 
@@ -83,9 +83,9 @@ Public Module FCDialogs
             ' Same cleanup as AskForFile2, e.g. "*.csv" becomes "CSV".
             Dim fileextstr = FileExtension.ToString().Replace(".", "").Replace("|", "").Replace("*", "").Replace(" ", "").ToUpper()
 
-            Dim dialogsthread As New Threading.ThreadStart(Sub() FCDialogs.AskForSaveLocationInternal(fileextstr & " files (*." & fileextstr & ") |*." & fileextstr))
-            Dim t1 As New Threading.Thread(dialogsthread)
-            t1.SetApartmentState(Threading.ApartmentState.STA)
+            Dim dialogsthread As New System.Threading.ThreadStart(Sub() FCDialogs.AskForSaveLocationInternal(fileextstr & " files (*." & fileextstr & ") |*." & fileextstr))
+            Dim t1 As New System.Threading.Thread(dialogsthread)
+            t1.SetApartmentState(System.Threading.ApartmentState.STA)
             t1.Start()
             t1.Join()
 
@@ -105,9 +105,9 @@ Public Module FCDialogs
 
     Public Function AskForDirectory() As Primitive
         SyncLock DialogsLocking
-            Dim dialogsthread As New Threading.ThreadStart(AddressOf FCDialogs.AskForDirectoryInternal)
-            Dim t1 As New Threading.Thread(dialogsthread)
-            t1.SetApartmentState(Threading.ApartmentState.STA)
+            Dim dialogsthread As New System.Threading.ThreadStart(AddressOf FCDialogs.AskForDirectoryInternal)
+            Dim t1 As New System.Threading.Thread(dialogsthread)
+            t1.SetApartmentState(System.Threading.ApartmentState.STA)
             t1.Start()
             t1.Join()
             Return _Result

@@ -6,7 +6,7 @@ Module DicExtensions
     Friend Function DicContainsValue(Dic As Dictionary(Of String, Object), Obj As Object) As KeyValuePair(Of String, Boolean)
         ' Linear scan; the first key whose value matches wins.
         For Each key In Dic.Keys
-            If Dic(key) = Obj Then Return New KeyValuePair(Of String, Boolean)(key, True)
+            If Dic(key) Is Obj Then Return New KeyValuePair(Of String, Boolean)(key, True)
         Next
 
         ' No match gives a Nothing key with False.

@@ -401,7 +401,7 @@ Friend Class DataFile_WRITE
         For Each _current As String In Data
             ' Every value, including the last, is followed by a newline. The reader relies on this
             ' and drops the final empty entry.
-            TmpText.AppendLine(System.Uri.EscapeDataString(_current))
+            TmpText.Append(System.Uri.EscapeDataString(_current) & vbNewLine)
         Next
         TmpText.AppendLine("</Stack>")
         With XML.DocumentElement
@@ -418,7 +418,7 @@ Friend Class DataFile_WRITE
         Dim TmpText As New System.Text.StringBuilder("<Array>")
         For Each _current As Primitive In Data.Keys
             ' Each entry is written as one line, escaped key = escaped value.
-            TmpText.AppendLine(System.Uri.EscapeDataString(CType(_current, String)) + "=" + System.Uri.EscapeDataString(CType(Data(_current), String)))
+            TmpText.Append(System.Uri.EscapeDataString(CType(_current, String)) + "=" + System.Uri.EscapeDataString(CType(Data(_current), String)) + vbNewLine)
         Next
         TmpText.AppendLine("</Array>")
         With XML.DocumentElement

@@ -15,6 +15,7 @@ Module Program
 
         Dim Doc As Primitive = FCXml.LoadXMLFile(Args(0))
         Dim Nodes As Dictionary(Of Primitive, Primitive) = Primitive.ConvertToMap(FCXml.GetNodes(Doc, Args(1)))
+        ZENLANIX.Debug.Log(Args(1) & " found " & Nodes.Count & " nodes in " & Args(0))
         For Each Node As Primitive In Nodes.Values
             Show("node " & Node.ToString(), FCXml.GetNodeName(Node) & " = " & FCXml.GetInnerText(Node))
         Next

@@ -50,6 +50,8 @@ Public Module Debug
         If _isLogEnabled Then
             _file.WriteLine(DateTime.Now.ToString() & " ( " & DateTime.Now.Millisecond & ") : " & Message & " (Thread: " & System.AppDomain.GetCurrentThreadId() & ")")
             For Each _thread As System.Diagnostics.ProcessThread In System.Diagnostics.Process.GetCurrentProcess().Threads
+                ' Mono lists the threads without describing them: each entry is Nothing there.
+                If _thread Is Nothing Then Continue For
                 ' Ticks are 100 ns, so dividing by 1000 gives units of 100 µs. For example, 2 s of
                 ' CPU time is 20,000,000 ticks and is logged as 20000.
                 _file.WriteLine("    " & _thread.Id & ": " & CInt(_thread.TotalProcessorTime.Ticks / 1000) & " (" & CInt(_thread.PrivilegedProcessorTime.Ticks / 1000) & ")")

@@ -12,11 +12,7 @@ Public Class DebugAndKeyboardTests
         Environment.CurrentDirectory = Folder
         Try
             ZENLANIX.Debug.EnableLog()
-            Try
-                ZENLANIX.Debug.Log("started")
-            Catch ex As NullReferenceException
-                ' Mono leaves the items of Process.Threads Nothing, after the message line is written.
-            End Try
+            ZENLANIX.Debug.Log("started")
             ' Mono refuses to open the file while the log holds it, so its length tells what was written.
             Log.Refresh()
             Dim Written As Long = Log.Length

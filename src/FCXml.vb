@@ -100,9 +100,8 @@ Public Module FCXml
 
     Public Function GetNodes(ByVal DocumentOrNode As Primitive, ByVal XPath As Primitive) As Primitive
         Try
-            ' The root is read with ValueOf, not GetNode, so it must be an object handle such as a
-            ' document handle.
-            Dim nRoot As XmlNode = DirectCast(FCInterop.ValueOf(DocumentOrNode), XmlNode)
+            ' The root may be a document handle or a node handle, as in GetNode.
+            Dim nRoot As XmlNode = GetNode(CStr(DocumentOrNode))
             Dim nodeList As XmlNodeList = nRoot.SelectNodes(CStr(XPath))
             Dim count As Integer = nodeList.Count
             ' Keys run from 0 to count - 1; failure returns 0.

@@ -28,6 +28,7 @@ Public Class XmlTests
         Assert.Equal("Emma", FCXml.GetInnerText(Found(1)).ToString())
         Assert.Equal(Found(1), FCXml.GetNode(Doc, "//book[@id='2']"))
         Assert.Equal("", FCXml.GetNode(Doc, "//magazine").ToString())
+        Assert.Equal(Found, Nodes(FCXml.GetNode(Doc, "/shelf"), "book"))
     End Sub
 
     <Fact>

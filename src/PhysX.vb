@@ -32,8 +32,9 @@ Module PhysX
 
   ''' <summary>
   ''' Stocking of the speed of the Controls. PhysData enabled physical data (change of speed).
+  ''' The timer thread walks it while the program's thread registers controls, hence concurrent.
   ''' </summary>
-  Private PhysObjects As New Dictionary(Of Primitive, PhysData)
+  Private PhysObjects As New System.Collections.Concurrent.ConcurrentDictionary(Of Primitive, PhysData)
   Private t As FCExtensions.ThreadStart
 
   ''' <summary>
@@ -64,9 +65,9 @@ Module PhysX
       ' Inverser le sens dans certains cas
       If FCControls.GetBottom(L) > GraphicsWindow.Height OrElse FCControls.GetTop(L) < 0 OrElse _
         FCControls.GetLeft(L) < 0 OrElse FCControls.GetRight(L) > GraphicsWindow.Width Then
-        ' Only SpeedX is reversed; the control is not moved back inside.
+        ' Both speeds are reversed; the control is not moved back inside.
         Data.SpeedX = -Data.SpeedX
-        Data.SpeedY = Data.SpeedY
+        Data.SpeedY = -Data.SpeedY
       End If
     Next
   End Sub
@@ -78,9 +79,8 @@ Module PhysX
   Sub ApplyGravityOn(Ctrl As Primitive)
     'Si c'est déjà pris en compte, ne rien faire.
     On Error Resume Next
-    ' A control already registered makes Add throw; On Error Resume Next ignores it, keeping its
-    ' current speeds.
-    PhysObjects.Add(Ctrl, New PhysData With {.Weight = Double.PositiveInfinity})
+    ' TryAdd leaves a control already registered as it is, keeping its current speeds.
+    PhysObjects.TryAdd(Ctrl, New PhysData With {.Weight = Double.PositiveInfinity})
   End Sub
 
 End Module

@@ -25,6 +25,8 @@ Friend Module Shapes_Internal
         Else
             Dim I As System.Drawing.Image = System.Drawing.Image.FromFile(CType(Src, String))
             bm = Shapes_Internal.GetBitmapSourceFromLegacyImage(I)
+            ' The BitmapSource holds its own copy, so the file is released at once.
+            I.Dispose()
         End If
         Return bm
 
@@ -97,16 +99,16 @@ Friend Module Shapes_Internal
                 If GWinSub Is Nothing Then
                     ' This is the last attempt, with "OfShape" or "Shape" stripped from the name.
                     ' For example, "MoveShape" is looked up as "Move" on Shapes.
-                    SubName = SubName.Replace("OfShape", "").Replace("Shape", "")
-                    GWinSub = ShapesType.GetMethod(SubName, BindingFlags.Static Or BindingFlags.IgnoreCase Or BindingFlags.NonPublic)
+                    Dim ShortName As String = SubName.Replace("OfShape", "").Replace("Shape", "")
+                    GWinSub = ShapesType.GetMethod(ShortName, BindingFlags.Static Or BindingFlags.IgnoreCase Or BindingFlags.NonPublic)
                     If GWinSub Is Nothing Then
                         ' A name that resolves nowhere is never cached, so every call with it
                         ' redoes the lookups and throws again.
-                        Throw New NotImplementedException("Aucune fonction de ce nom n'a été trouvée (" + SubName + ")")
+                        Throw New NotImplementedException("Aucune fonction de ce nom n'a été trouvée (" + ShortName + ")")
                     End If
                 End If
             End If
-            ' The entry is stored under the name that matched, which can be the stripped one.
+            ' The entry is stored under the name asked for, so the next call with it finds it.
             SubCache.Add(SubName.ToLower, GWinSub)
         End If
         ' The methods are static, so there is no target instance. Params must match the internal

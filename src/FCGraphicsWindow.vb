@@ -214,7 +214,7 @@ Public Module FCDialogs
 
     Public Function ShowMessageAsError(Msg As Primitive) As Primitive
         Try
-            Shapes_Internal.CallGWinSubInternal("InvokeWithReturn", New InvokeHelperWithReturn(Function() MessageBox.Show(CType(Shapes_Internal.GetGWinInternal("_window"), Windows.Window), Msg, T_InformationDialogTitle, MessageBoxButton.OK, MessageBoxImage.Error)))
+            Shapes_Internal.CallGWinSubInternal("InvokeWithReturn", New InvokeHelperWithReturn(Function() MessageBox.Show(CType(Shapes_Internal.GetGWinInternal("_window"), Windows.Window), Msg, T_ErrorDialogTitle, MessageBoxButton.OK, MessageBoxImage.Error)))
         Catch ex As Exception
             MessageBox.Show(ex.ToString)
         End Try

@@ -66,7 +66,7 @@ Public Module FCDrawings
     ''' <param name="G">Vert</param>
     ''' <param name="B">Bleu</param>
     ''' <param name="AlphaOpacity">Opacité</param>
-    ''' <returns>Couleur au format #RRGGBBAA</returns>
+    ''' <returns>Couleur au format #AARRGGBB</returns>
     Public Function GetColorFromRGBA(R As Microsoft.SmallBasic.Library.Primitive, G As Microsoft.SmallBasic.Library.Primitive, B As Microsoft.SmallBasic.Library.Primitive, AlphaOpacity As Microsoft.SmallBasic.Library.Primitive) As Microsoft.SmallBasic.Library.Primitive
 
         ' Val reads the leading number and CInt rounds it. Mod 256 wraps values above 255, so 300
@@ -76,8 +76,9 @@ Public Module FCDrawings
         Dim _B As Byte = CInt(Val(B.ToString)) Mod 256
         Dim _A As Byte = CInt(Val(AlphaOpacity.ToString)) Mod 256
 
-        ' Alpha comes last, not first. For example, R 255, G 0, B 128 and A 300 give "#FF00802C".
-        Return "#" & Hex(_R).PadLeft(2, "0"c) & Hex(_G).PadLeft(2, "0"c) & Hex(_B).PadLeft(2, "0"c) & Hex(_A).PadLeft(2, "0"c)
+        ' Alpha comes first, as the graphics window reads eight digits. For example, R 255, G 0,
+        ' B 128 and A 300 give "#2CFF0080".
+        Return "#" & Hex(_A).PadLeft(2, "0"c) & Hex(_R).PadLeft(2, "0"c) & Hex(_G).PadLeft(2, "0"c) & Hex(_B).PadLeft(2, "0"c)
     End Function
 
     Public Function GetRedOfColor(Color As Microsoft.SmallBasic.Library.Primitive) As Microsoft.SmallBasic.Library.Primitive
@@ -399,9 +400,11 @@ Public Module FCDrawings
             ' Areas past the source edge stay transparent. The source object itself is not
             ' changed.
             G.DrawImageUnscaled(SrcImg, -StartX, -StartY)
+            G.Dispose()
 
 
             Dim bmpSrc = Shapes_Internal.GetBitmapSourceFromLegacyImage(Dest)
+            Dest.Dispose()
             Dim i = 1
             While True
                 If Not FCClipboard.savedImages.ContainsKey("GImage" + CStr(i)) Then
@@ -485,6 +488,7 @@ Public Module FCDrawings
             OptGraph(G)
 
             G.DrawImageUnscaled(SrcImg, -StartX, -StartY)
+            G.Dispose()
             ' Drawing into Dest must be finished before the old entry is released. Dest is then
             ' stored under the same key, so the caller keeps using the same handle, now holding
             ' the cropped size.

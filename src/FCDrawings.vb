@@ -14,7 +14,7 @@ Public Module FCDrawings
     ''' GDI+ drawing needs a System.Drawing.Color, so the WPF colour is copied channel by channel,
     ''' alpha included.
     ''' </summary>
-    Private Function GetColor2(LineColor As Microsoft.SmallBasic.Library.Primitive) As System.Drawing.Color
+    Private Function GetDrawingColor(LineColor As Microsoft.SmallBasic.Library.Primitive) As System.Drawing.Color
         Dim Color = GetColor(LineColor)
         Return Drawing.Color.FromArgb(Color.A, Color.R, Color.G, Color.B)
     End Function
@@ -114,8 +114,6 @@ Public Module FCDrawings
         Try
             Dim _color = GetColor(Color)
 
-            Dim _coeff As Double = Val(Coeff)
-
             ' Each channel becomes (channel + 1) * Coeff, capped at 255. The +1 lets black lighten
             ' too: with Coeff 2, 0 gives 2. With R 100 and Coeff 1.5, R becomes 151.5. A Coeff
             ' below 1 darkens. Any failure returns an empty value.
@@ -142,8 +140,8 @@ Public Module FCDrawings
 
             ' ImageSrc may be a name in the image list or a file path. The WPF bitmap is converted
             ' to a GDI+ bitmap, which the drawing methods need.
-            Dim bmageSrc = Shapes_Internal.GetBitmapSource(ImageSrc)
-            bmp = Shapes_Internal.GetLegacyImageFromBitmapSource(bmageSrc)
+            Dim bmpSrc = Shapes_Internal.GetBitmapSource(ImageSrc)
+            bmp = Shapes_Internal.GetLegacyImageFromBitmapSource(bmpSrc)
             Return FCInterop.CreateHandleFor(bmp)
 
         Catch : End Try
@@ -268,7 +266,7 @@ Public Module FCDrawings
 
         Dim G As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(FCInterop.ValueOf(GraphicsObject))
         OptGraph(G)
-        Dim c As Drawing.Color = GetColor2(LineColor)
+        Dim c As Drawing.Color = GetDrawingColor(LineColor)
         ' Math.Round rounds halves to even, so a width of 2.5 gives a pen of 2 and 3.5 gives 4.
         G.DrawLine(New System.Drawing.Pen(c, Math.Round(Val(Width))), x0, y0, x1, y1)
 
@@ -278,7 +276,7 @@ Public Module FCDrawings
 
         Dim G As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(FCInterop.ValueOf(GraphicsObject))
         OptGraph(G)
-        Dim c As Drawing.Color = GetColor2(LineColor)
+        Dim c As Drawing.Color = GetDrawingColor(LineColor)
         G.DrawRectangle(New System.Drawing.Pen(c, Math.Round(Val(Width))), x0, y0, RectWidth, RectHeight)
 
     End Sub
@@ -287,7 +285,7 @@ Public Module FCDrawings
 
         Dim G As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(FCInterop.ValueOf(GraphicsObject))
         OptGraph(G)
-        Dim c As Drawing.Color = GetColor2(LineColor)
+        Dim c As Drawing.Color = GetDrawingColor(LineColor)
         G.DrawEllipse(New System.Drawing.Pen(c, Math.Round(Val(Width))), x0, y0, EllWidth, EllHeight)
 
     End Sub
@@ -297,7 +295,7 @@ Public Module FCDrawings
 
         Dim G As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(FCInterop.ValueOf(GraphicsObject))
         OptGraph(G)
-        Dim c As Drawing.Color = GetColor2(LineColor)
+        Dim c As Drawing.Color = GetDrawingColor(LineColor)
         G.FillRectangle(New System.Drawing.SolidBrush(c), x0, y0, RectWidth, RectHeight)
 
     End Sub
@@ -307,7 +305,7 @@ Public Module FCDrawings
 
         Dim G As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(FCInterop.ValueOf(GraphicsObject))
         OptGraph(G)
-        Dim c As Drawing.Color = GetColor2(LineColor)
+        Dim c As Drawing.Color = GetDrawingColor(LineColor)
         G.FillEllipse(New System.Drawing.SolidBrush(c), x0, y0, EllWidth, EllHeight)
 
     End Sub
@@ -316,7 +314,7 @@ Public Module FCDrawings
 
         Dim G As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(FCInterop.ValueOf(GraphicsObject))
         OptGraph(G)
-        Dim c As Drawing.Color = GetColor2(LineColor)
+        Dim c As Drawing.Color = GetDrawingColor(LineColor)
         Dim pts As List(Of PointF)
 
         Dim w = Math.Round(Val(Width))
@@ -332,7 +330,7 @@ Public Module FCDrawings
 
         Dim G As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(FCInterop.ValueOf(GraphicsObject))
         OptGraph(G)
-        Dim c As Drawing.Color = GetColor2(LineColor)
+        Dim c As Drawing.Color = GetDrawingColor(LineColor)
         Dim pts As List(Of PointF)
 
         Dim w = Math.Round(Val(Width))
@@ -347,7 +345,7 @@ Public Module FCDrawings
 
         Dim G As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(FCInterop.ValueOf(GraphicsObject))
         OptGraph(G)
-        Dim c As Drawing.Color = GetColor2(LineColor)
+        Dim c As Drawing.Color = GetDrawingColor(LineColor)
         Dim pts As List(Of PointF)
 
         pts = FCInterop.GetPtsFromPrimitve(PointsArray)
@@ -511,7 +509,7 @@ Public Module FCDrawings
         ' FontItalic, FontBold and PenColor, so set those before calling. FontStyle.Regular is 0,
         ' so italic and bold can each be set alone or together. This Font constructor measures
         ' size in points, so FontSize 12 draws at 16 pixels on a 96 DPI image.
-        GraphicsToPaint.DrawString(Text, New Font(Microsoft.SmallBasic.Library.GraphicsWindow.FontName.ToString, CSng(Val(Microsoft.SmallBasic.Library.GraphicsWindow.FontSize)), If(Microsoft.SmallBasic.Library.GraphicsWindow.FontItalic, FontStyle.Italic, FontStyle.Regular) Or If(Microsoft.SmallBasic.Library.GraphicsWindow.FontBold, FontStyle.Bold, FontStyle.Regular)), New SolidBrush(GetColor2(Microsoft.SmallBasic.Library.GraphicsWindow.PenColor)), New Point(Left, Top))
+        GraphicsToPaint.DrawString(Text, New Font(Microsoft.SmallBasic.Library.GraphicsWindow.FontName.ToString, CSng(Val(Microsoft.SmallBasic.Library.GraphicsWindow.FontSize)), If(Microsoft.SmallBasic.Library.GraphicsWindow.FontItalic, FontStyle.Italic, FontStyle.Regular) Or If(Microsoft.SmallBasic.Library.GraphicsWindow.FontBold, FontStyle.Bold, FontStyle.Regular)), New SolidBrush(GetDrawingColor(Microsoft.SmallBasic.Library.GraphicsWindow.PenColor)), New Point(Left, Top))
 
     End Sub
 
@@ -552,13 +550,13 @@ Public Module FCDrawings
         OptGraph(g)
         ' Width is passed without rounding, unlike the other pen widths. The outline closes back
         ' to the first point.
-        g.DrawPolygon(New Pen(New SolidBrush(GetColor2(Color)), Width), FCInterop.GetPtsFromPrimitve(Points).ToArray())
+        g.DrawPolygon(New Pen(New SolidBrush(GetDrawingColor(Color)), Width), FCInterop.GetPtsFromPrimitve(Points).ToArray())
     End Sub
     Public Sub FillPolygon(GraphicsObject As Microsoft.SmallBasic.Library.Primitive, Color As Microsoft.SmallBasic.Library.Primitive, Points As Microsoft.SmallBasic.Library.Primitive)
         On Error Resume Next
         Dim g = Graphics.FromImage(FCInterop.ValueOf(GraphicsObject))
         OptGraph(g)
-        g.FillPolygon(New SolidBrush(GetColor2(Color)), FCInterop.GetPtsFromPrimitve(Points).ToArray())
+        g.FillPolygon(New SolidBrush(GetDrawingColor(Color)), FCInterop.GetPtsFromPrimitve(Points).ToArray())
     End Sub
 
 #End Region

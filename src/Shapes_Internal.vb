@@ -34,43 +34,42 @@ Friend Module Shapes_Internal
     ''' <summary>
     ''' Convert a Legacy Drawing image into a BitmapSource object
     ''' </summary>
-    ''' <param name="II">The Legacy Drawing Image to convert</param>
+    ''' <param name="LegacyImage">The Legacy Drawing Image to convert</param>
     ''' <returns>The converted image</returns>
     ''' <remarks></remarks>
-    Public Function GetBitmapSourceFromLegacyImage(ByVal II As System.Drawing.Image) As BitmapSource
+    Public Function GetBitmapSourceFromLegacyImage(ByVal LegacyImage As System.Drawing.Image) As BitmapSource
         Dim MS As New System.IO.MemoryStream
-        II.Save(MS, ImageFormat.Png)
+        LegacyImage.Save(MS, ImageFormat.Png)
         ' Save leaves the stream at its end. Rewinding lets the decoder read the PNG from the
         ' start.
         MS.Position = 0
         'Then we create the BitmapSource:
         Dim BD As New System.Windows.Media.Imaging.PngBitmapDecoder(MS, BitmapCreateOptions.PreservePixelFormat, BitmapCacheOption.Default)
         ' A PNG decodes to a single frame, so frame 0 is the whole image.
-        Dim BS As BitmapSource = BD.Frames(0)
-        Return CType(BS, BitmapSource)
+        Return BD.Frames(0)
     End Function
 
     Public Function GetLegacyImageFromBitmapSource(ByVal Source As BitmapSource) As System.Drawing.Bitmap
         Dim png As New PngBitmapEncoder()
         png.Frames.Add(BitmapFrame.Create(Source))
-        Dim FS As New IO.MemoryStream()
-        png.Save(FS)
-        FS.Position = 0
+        Dim MS As New IO.MemoryStream()
+        png.Save(MS)
+        MS.Position = 0
 
         ' The stream is not disposed here, because a System.Drawing image loaded from a stream
         ' needs that stream for the image's lifetime.
-        Return CType(System.Drawing.Image.FromStream(FS), System.Drawing.Bitmap)
+        Return CType(System.Drawing.Image.FromStream(MS), System.Drawing.Bitmap)
     End Function
 
     Public Function GetBitmapImageFromBitmapSource(ByVal Source As BitmapSource) As BitmapImage
         Dim png As New PngBitmapEncoder()
         png.Frames.Add(BitmapFrame.Create(Source))
-        Dim FS As New IO.MemoryStream()
-        png.Save(FS)
-        FS.Position = 0
+        Dim MS As New IO.MemoryStream()
+        png.Save(MS)
+        MS.Position = 0
         ' The BitmapImage is built through the graphics window's internal InvokeWithReturn instead
-        ' of directly. FS stays open because the image reads it through StreamSource.
-        Return CType(CallGWinSubInternal("InvokeWithReturn", New Microsoft.SmallBasic.Library.Internal.InvokeHelperWithReturn(Function() GetBitmapImageFromBitmapSourceInternal(FS))), BitmapImage)
+        ' of directly. MS stays open because the image reads it through StreamSource.
+        Return CType(CallGWinSubInternal("InvokeWithReturn", New Microsoft.SmallBasic.Library.Internal.InvokeHelperWithReturn(Function() GetBitmapImageFromBitmapSourceInternal(MS))), BitmapImage)
 
     End Function
 
@@ -158,10 +157,10 @@ Friend Module Shapes_Internal
     End Property
 
     Friend Function GetShape(Name As Primitive) As System.Windows.FrameworkElement
-        Dim SaveImage As Object = Nothing
+        Dim Shape As Object = Nothing
         ' If no shape has that name, this returns Nothing.
-        If AllShapes.TryGetValue(CType(Name, String), SaveImage) Then
-            Return SaveImage
+        If AllShapes.TryGetValue(CType(Name, String), Shape) Then
+            Return Shape
         Else
             Return Nothing
         End If

@@ -128,35 +128,34 @@ Public Module FCDialogs
     End Function
 
     Public Function AskForColor() As Primitive
-        Dim xdia As New ColorDialog()
-        xdia.AllowFullOpen = True
-        xdia.AnyColor = True
-        xdia.FullOpen = True
-        xdia.SolidColorOnly = True
+        Dim ColorDia As New ColorDialog()
+        ColorDia.AllowFullOpen = True
+        ColorDia.AnyColor = True
+        ColorDia.FullOpen = True
+        ColorDia.SolidColorOnly = True
 
-        If xdia.ShowDialog() = DialogResult.OK Then
-            Dim c = xdia.Color
-            Dim r = c.R
+        If ColorDia.ShowDialog() = DialogResult.OK Then
+            Dim c = ColorDia.Color
             ' Returns a "#RRGGBB" string, e.g. R=255, G=128, B=0 gives "#FF8000"; cancel returns
             ' "".
-            Return GraphicsWindow.GetColorFromRGB(r.ToString, c.G.ToString, c.B.ToString)
+            Return GraphicsWindow.GetColorFromRGB(c.R.ToString, c.G.ToString, c.B.ToString)
         End If
 
         Return ""
     End Function
 
     Public Function AskForFont() As Primitive
-        Dim xdia As New FontDialog()
-        xdia.FontMustExist = True
-        xdia.ShowColor = False
-        xdia.ShowEffects = False
-        xdia.ShowApply = False
+        Dim FontDia As New FontDialog()
+        FontDia.FontMustExist = True
+        FontDia.ShowColor = False
+        FontDia.ShowEffects = False
+        FontDia.ShowApply = False
 
-        If xdia.ShowDialog() = DialogResult.OK Then
-            Dim c = xdia.Font
+        If FontDia.ShowDialog() = DialogResult.OK Then
+            Dim SelectedFont = FontDia.Font
             ' Result is "size|name", e.g. "12|Arial". Math.Round rounds halves to even, so 11.5
             ' gives 12 and 12.5 also gives 12.
-            Return Math.Round(c.SizeInPoints) & "|" & c.Name
+            Return Math.Round(SelectedFont.SizeInPoints) & "|" & SelectedFont.Name
         End If
 
         Return ""
@@ -313,8 +312,7 @@ Public Module FCDialogs
 
     Public Function AskForLoginCredentials() As Primitive
         Try
-            Dim x = Shapes_Internal.CallGWinSubInternal("InvokeWithReturn", New InvokeHelperWithReturn(AddressOf AskForLoginCredentialsInternal))
-            Return x
+            Return Shapes_Internal.CallGWinSubInternal("InvokeWithReturn", New InvokeHelperWithReturn(AddressOf AskForLoginCredentialsInternal))
         Catch ex As Exception
             MessageBox.Show(ex.ToString)
         End Try

@@ -31,7 +31,7 @@ Public Module FCSettings
   ''' <summary>
   ''' Loads the options file.
   ''' </summary>
-  ''' <returns>DICO: side code processor is to use procedure Get. </returns>
+  ''' <returns>The settings by name, which Get reads.</returns>
   ''' <remarks></remarks>
   Private Function LoadSettingFile() As Dictionary(Of String, String)
     Try
@@ -41,7 +41,7 @@ Public Module FCSettings
 
       ' Splitting on both CR and LF, dropping empties, accepts either line ending and skips blank
       ' lines.
-      Dim Lines() As String = txt.Split(New String() {Chr(13), Chr(10)}, StringSplitOptions.RemoveEmptyEntries)
+      Dim Lines() As String = txt.Split(New String() {vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
       Dim line As String
       Dim LineSplited() As String
       For Each line In Lines
